@@ -1,4 +1,4 @@
-<%@ Page Title="" Language="VB" MasterPageFile="~/PharmacyStore/PharmacyStore.master" AutoEventWireup="false" CodeFile="StoreHome.aspx.vb" Inherits="PharmacyStore_StoreHome" %>
+<%@ Page Title="" Language="VB" MasterPageFile="~/PharmacyStore/PharmacyStore.master" AutoEventWireup="false" CodeBehind="StoreHome.aspx.vb" Inherits="PharmacyStore_StoreHome" %>
 
 <asp:Content ID="Content1" ContentPlaceHolderID="Masterhead" runat="server">
    
