@@ -155,8 +155,8 @@ Public Class PharmacyStore_StoreHome
         If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
             For Each dr As DataRow In dt.Rows
                 sbCatgry.AppendLine("<category label='" & dr("MONTHS").ToString.Trim & "' />")
-                sbData1.AppendLine("<set value='" & dr("I_AMOUNT").ToString.Trim & "' />")
-                sbData2.AppendLine("<set value='" & dr("P_AMOUNT").ToString.Trim & "' />")
+                sbData1.AppendLine("<set value='" & dr("P_AMOUNT").ToString.Trim & "' />")
+                sbData2.AppendLine("<set value='" & dr("I_AMOUNT").ToString.Trim & "' />")
             Next
             sbGraph.Append("<graph  labelDisplay='auto' maxLabelWidthPercent='100' slantLabels='1' rotatevalues='1' placevaluesinside='0'  ")
             If Type = "M" Then
@@ -226,7 +226,6 @@ Public Class PharmacyStore_StoreHome
                 sbGraph.Append(" User : <b>" & HttpUtility.HtmlEncode(StrConv(dr("USC_NAME").ToString.Trim, VbStrConv.ProperCase)) & "</b> <br/>")
                 sbGraph.Append("<td style='text-align:right;'>Total Amt <br/> <span class='TotAmt'>" & HttpUtility.HtmlEncode(dr("AMOUNT").ToString.Trim) & "</span></td>")
                 sbGraph.Append("</tr>")
-                If nCount >= dt.Rows.Count Then Exit For
                 nCount = nCount + 1
             Next
             sbGraph.Append("</div>")
@@ -265,7 +264,6 @@ Public Class PharmacyStore_StoreHome
                     sbGraph.Append("<td align='center'>" & HttpUtility.HtmlEncode(dr("DAYS").ToString.Trim) & "</td>")
 
                     sbGraph.Append("</tr>")
-                    If nCount >= dt.Rows.Count Then Exit For
                     nCount = nCount + 1
                 Next
                 sbGraph.Append("</table></div>")
@@ -285,7 +283,6 @@ Public Class PharmacyStore_StoreHome
                     sbGraph.Append("<td align='center'><p>" & HttpUtility.HtmlEncode(dr("ITN_QOH").ToString.Trim) & "</p></td>")
                     sbGraph.Append("<td align='center'><p>" & HttpUtility.HtmlEncode(dr("ITN_MINQTY").ToString.Trim) & "</p></td>")
                     sbGraph.Append("</tr>")
-                    If nCount >= dt.Rows.Count Then Exit For
                     nCount = nCount + 1
                 Next
                 sbGraph.Append("</table></div>")
@@ -307,7 +304,6 @@ Public Class PharmacyStore_StoreHome
                     sbGraph.Append("<td align='center'><p>" & HttpUtility.HtmlEncode(dr("ITN_MAXQTY").ToString.Trim) & "</p></td>")
 
                     sbGraph.Append("</tr>")
-                    If nCount >= dt.Rows.Count Then Exit For
                     nCount = nCount + 1
                 Next
                 sbGraph.Append("</table></div>")
@@ -321,7 +317,8 @@ Public Class PharmacyStore_StoreHome
 
     End Function
 
-    Protected Sub btnCounterChange_ServerClick(sender As Object, e As EventArgs) Handles btnCounterChange.ServerClick
+    Protected Sub btnCounterChange_ServerClick(sender As Object, e As EventArgs) Handles btnCounterChange.ServerClick, btnNext.ServerClick, btnPrev.ServerClick
+        If sender Is btnNext Then nDashPgCount = 2
         Dim dt As DataTable = New PharmacyStoreBLL().GetGroupCodeForUser(Session("UserCode"), Session("HoCode"))
         If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
             DrawDashboard(dt.Rows(0)("GRP_KEY"), "PS", nDashPgCount)
