@@ -56,11 +56,12 @@ Namespace Cylaza.Mediware.CAS.Domain
 
         ' Type M: the last twelve months, Y: per year.
         Public Function GetPurchaseAndIssueForDashboard(ByVal Counter As Object, ByVal Type As String) As DataTable
-            Return GetData("SELECT to_char(period, CASE @p2 WHEN 'M' THEN 'Mon YYYY' ELSE 'YYYY' END) AS months, sum(p_amount) AS p_amount, sum(i_amount) AS i_amount FROM (" &
-                           "SELECT date_trunc(CASE @p2 WHEN 'M' THEN 'month' ELSE 'year' END, p.pod_date) AS period, l.pon_amount AS p_amount, 0 AS i_amount " &
+            Return GetData("SELECT to_char(period, @p3) AS months, sum(p_amount) AS p_amount, sum(i_amount) AS i_amount FROM (" &
+                           "SELECT date_trunc(@p2, p.pod_date) AS period, l.pon_amount AS p_amount, 0 AS i_amount " &
                            "FROM purchase_orders p JOIN po_lines l ON l.po_no = p.po_no WHERE p.stc_code = @p1 UNION ALL " &
-                           "SELECT date_trunc(CASE @p2 WHEN 'M' THEN 'month' ELSE 'year' END, isd_date), 0, isn_amount FROM issues WHERE stc_code = @p1) t " &
-                           "WHERE @p2 <> 'M' OR period > date_trunc('month', current_date) - interval '12 months' GROUP BY period ORDER BY period", Counter, Type)
+                           "SELECT date_trunc(@p2, isd_date), 0, isn_amount FROM issues WHERE stc_code = @p1) t " &
+                           "WHERE @p2 = 'year' OR period > date_trunc('month', current_date) - interval '12 months' GROUP BY period ORDER BY period",
+                           Counter, IIf(Type = "M", "month", "year"), IIf(Type = "M", "Mon YYYY", "YYYY"))
         End Function
 
         ' CompType I: items, S: suppliers; Type COUNT: by number of purchase orders, COST: by purchase cost.
