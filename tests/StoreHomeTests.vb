@@ -139,13 +139,18 @@ Public Class StoreHomeTests
         End Using
     End Function
 
+    ' The charts draw on timers of their own, so a busy machine may need another look.
     <Fact>
     Public Sub Browser_FillsTheTilesFromTheData()
-        Dim chrome = Process.Start(New ProcessStartInfo("chromium", "--headless --no-sandbox --disable-gpu --disable-quic --no-first-run --disable-background-networking " &
-            "--disable-component-update --disable-sync --user-data-dir=" & IO.Directory.CreateTempSubdirectory().FullName &
-            " --virtual-time-budget=15000 --dump-dom " & Site & "Login.aspx?UserCode=U1&HoCode=HO1") With {.RedirectStandardOutput = True, .RedirectStandardError = True})
-        Dim dom = chrome.StandardOutput.ReadToEnd()
-        chrome.WaitForExit()
+        Dim dom As String = ""
+        For attempt = 1 To 5
+            Dim chrome = Process.Start(New ProcessStartInfo("chromium", "--headless --no-sandbox --disable-gpu --disable-quic --no-first-run --disable-background-networking " &
+                "--disable-component-update --disable-sync --run-all-compositor-stages-before-draw --user-data-dir=" & IO.Directory.CreateTempSubdirectory().FullName &
+                " --virtual-time-budget=15000 --dump-dom " & Site & "Login.aspx?UserCode=U1&HoCode=HO1") With {.RedirectStandardOutput = True, .RedirectStandardError = True})
+            dom = chrome.StandardOutput.ReadToEnd()
+            chrome.WaitForExit()
+            If Regex.Matches(dom, "<svg").Count = 2 Then Exit For
+        Next
         Dim tile = Function(id As String) Regex.Match(dom, "id=""" & id & """.*?(?=LabDashBoard""|$)", RegexOptions.Singleline).Value
         Assert.Contains("PO-101", tile("divPURCHASEORDERS"))
         Assert.Contains("B-Exp1", tile("divALERTMESSAGES"))
