@@ -75,10 +75,10 @@ Namespace Cylaza.Mediware.CAS.Domain
 
     Public Class PendingRequestBLL
 
-        ' SlNos: a comma list of serial numbers, e.g. "3,4".
+        ' SlNos: a comma list of serial numbers, e.g. "3,4". Returns "Success" when it cancelled any of them.
         Public Function canceldata(ByVal SlNos As String, ByVal UserCode As Object, ByVal Remarks As String) As String
-            Return PharmacyStoreBLL.GetData("UPDATE pending_requests SET prc_status = 'X', prc_cancelby = @p2, prd_canceldate = now(), prc_remarks = @p3 " &
-                                            "WHERE prc_status = 'P' AND prn_slno = ANY (string_to_array(@p1, ',')::int[]) RETURNING prn_slno", SlNos, UserCode, Remarks).Rows.Count.ToString
+            Return IIf(PharmacyStoreBLL.GetData("UPDATE pending_requests SET prc_status = 'X', prc_cancelby = @p2, prd_canceldate = now(), prc_remarks = @p3 " &
+                                            "WHERE prc_status = 'P' AND prn_slno = ANY (string_to_array(@p1, ',')::int[]) RETURNING prn_slno", SlNos, UserCode, Remarks).Rows.Count > 0, "Success", "No pending request cancelled")
         End Function
     End Class
 End Namespace

@@ -42,7 +42,7 @@ Public Class PharmacyStore_StoreHome
         Dim resp As String
         slno = Trim(slno).TrimEnd(","c)
         resp = objPendReqBll.canceldata(slno, System.Web.HttpContext.Current.Session("UserCode"), "")
-        Return "Success"
+        Return resp
     End Function
 
     Private Sub DrawDashboard(ByVal GrpCode As Object, ByVal ModuleName As String, ByVal nDashpgCount As Integer)
@@ -92,7 +92,7 @@ Public Class PharmacyStore_StoreHome
                 If dtDashboard.Rows(i)("DBC_UNIQUEID") = "PURCHASEORDERS" Then
 
                     sbDB.AppendLine("<h1 title='" & dtDashboard.Rows(i)("DBC_DASHBOARDNOTE") & "'>" & dtDashboard.Rows(i)("DBC_DISPLAYNAME") & "<div class='TitleLabels'>" + _
-                                    "<table><tr><td>Last </d><td><select class='Timepicker' id='cmbDays" & dtDashboard.Rows(i)("DBC_UNIQUEID") & "'>" + _
+                                    "<table><tr><td>Last </td><td><select class='Timepicker' id='cmbDays" & dtDashboard.Rows(i)("DBC_UNIQUEID") & "'>" + _
                                     "<option value='10'>10</option><option value='20'>20</option><option value='30'>30</option>" + _
                                     "</select></td><td>Days</td></tr></table></div></h1>")
                     sbDB.AppendLine("<div class='DashButtonDiv'>" &
@@ -226,10 +226,10 @@ Public Class PharmacyStore_StoreHome
                 sbGraph.Append(" User : <b>" & HttpUtility.HtmlEncode(StrConv(dr("USC_NAME").ToString.Trim, VbStrConv.ProperCase)) & "</b> <br/>")
                 sbGraph.Append("<td style='text-align:right;'>Total Amt <br/> <span class='TotAmt'>" & HttpUtility.HtmlEncode(dr("AMOUNT").ToString.Trim) & "</span></td>")
                 sbGraph.Append("</tr>")
+                sbGraph.Append("</table>")
                 nCount = nCount + 1
             Next
             sbGraph.Append("</div>")
-            sbGraph.Append("</table>")
 
         End If
 

@@ -131,7 +131,9 @@ Public Class StoreHomeTests
 
     <Fact>
     Public Async Function Cancelclk_CancelsTheListedPendingRequests() As Task
-        Assert.Equal("Success", (Await PageMethod((Await SignIn("U1")).Client, "cancelclk", New With {.slno = "1,2,"})).GetString())
+        Dim client = (Await SignIn("U1")).Client
+        Assert.Equal("Success", (Await PageMethod(client, "cancelclk", New With {.slno = "1,2,"})).GetString())
+        Assert.NotEqual("Success", (Await PageMethod(client, "cancelclk", New With {.slno = "1,2,"})).GetString())
         Using con As New NpgsqlConnection("Host=localhost;Database=pharmacystore;Username=pharmacystore;Password=pharmacystore")
             con.Open()
             Dim rows = CStr(New NpgsqlCommand("SELECT string_agg(prn_slno || prc_status || coalesce(prc_cancelby, '-'), ' ' ORDER BY prn_slno) FROM pending_requests", con).ExecuteScalar())
