@@ -57,7 +57,7 @@ Public Class PharmacyStore_StoreHome
         i = 0
         If Not IsNothing(dtDashboard) AndAlso dtDashboard.Rows.Count > 0 Then
             nTotDashCnt = dtDashboard.Rows.Count
-            If nTotDashCnt > 6 Then
+            If nTotDashCnt > nDashperPageCnt Then
                 divButtons.Style.Remove("display")
             Else
                 divButtons.Style.Add("display", "none")
