@@ -30,8 +30,7 @@ Public Class PharmacyStore_StoreHome
             End If
             objGenFun.RunScript(Me, "$('#divLeftMenu').hide();", True)
         Catch ex As Exception
-            Dim objExcepLog As New GenFunction
-            objExcepLog.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            objGenFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
 
     End Sub
@@ -39,10 +38,8 @@ Public Class PharmacyStore_StoreHome
     <WebMethod()>
     Public Shared Function cancelclk(ByVal slno As String) As String
         Dim objPendReqBll As New Cylaza.Mediware.CAS.Domain.PendingRequestBLL
-        Dim resp As String
         slno = Trim(slno).TrimEnd(","c)
-        resp = objPendReqBll.canceldata(slno, System.Web.HttpContext.Current.Session("UserCode"), "")
-        Return resp
+        Return objPendReqBll.canceldata(slno, System.Web.HttpContext.Current.Session("UserCode"), "")
     End Function
 
     Private Sub DrawDashboard(ByVal GrpCode As Object, ByVal ModuleName As String, ByVal nDashpgCount As Integer)
@@ -146,7 +143,6 @@ Public Class PharmacyStore_StoreHome
     Public Shared Function LoadPurchaseAndIssue(ByVal Type As String) As String
         Dim dt As New DataTable
         Dim sbGraph As New StringBuilder
-        Dim strData As String
         Dim sbCatgry As New StringBuilder
         Dim sbData1 As New StringBuilder
         Dim sbData2 As New StringBuilder
@@ -176,8 +172,7 @@ Public Class PharmacyStore_StoreHome
             sbGraph.Append(" </dataset>")
             sbGraph.Append(" </graph>")
         End If
-        strData = sbGraph.ToString
-        Return strData
+        Return sbGraph.ToString
 
     End Function
 
@@ -186,7 +181,6 @@ Public Class PharmacyStore_StoreHome
     Public Shared Function LoadTop10ItemsAndSuppliers(ByVal CompType As String, ByVal Type As String) As String
         Dim dt As New DataTable
         Dim sbGraph As New StringBuilder
-        Dim strData As String
         Dim objDashboardBLL As New PharmacyStoreBLL
         dt = objDashboardBLL.GetTop10ItemsAndSuppliersForDashboard(System.Web.HttpContext.Current.Session("StoreCounter"), CompType, Type)
         If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
@@ -205,8 +199,7 @@ Public Class PharmacyStore_StoreHome
             Next
             sbGraph.Append("</graph>")
         End If
-        strData = sbGraph.ToString
-        Return strData
+        Return sbGraph.ToString
     End Function
 
     <WebMethod()>
@@ -214,7 +207,6 @@ Public Class PharmacyStore_StoreHome
         Dim dt As New DataTable
         Dim sbGraph As New StringBuilder
         Dim nCount As Integer = 1
-        Dim nTolRows As Integer = 0
         Dim objDashboardBLL As New PharmacyStoreBLL
         dt = objDashboardBLL.GetPurchaseOrderForDashboard(System.Web.HttpContext.Current.Session("StoreCounter"), OrderType, Days)
         If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
