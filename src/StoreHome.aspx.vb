@@ -144,15 +144,15 @@ Public Class PharmacyStore_StoreHome
         Dim dt As New DataTable
         Dim sbGraph As New StringBuilder
         Dim sbCatgry As New StringBuilder
-        Dim sbData1 As New StringBuilder
-        Dim sbData2 As New StringBuilder
+        Dim sbPurchase As New StringBuilder
+        Dim sbIssue As New StringBuilder
         Dim objDashboardBLL As New PharmacyStoreBLL
         dt = objDashboardBLL.GetPurchaseAndIssueForDashboard(System.Web.HttpContext.Current.Session("StoreCounter"), Type)
         If Not IsNothing(dt) AndAlso dt.Rows.Count > 0 Then
             For Each dr As DataRow In dt.Rows
                 sbCatgry.AppendLine("<category label='" & dr("MONTHS").ToString.Trim & "' />")
-                sbData1.AppendLine("<set value='" & dr("P_AMOUNT").ToString.Trim & "' />")
-                sbData2.AppendLine("<set value='" & dr("I_AMOUNT").ToString.Trim & "' />")
+                sbPurchase.AppendLine("<set value='" & dr("P_AMOUNT").ToString.Trim & "' />")
+                sbIssue.AppendLine("<set value='" & dr("I_AMOUNT").ToString.Trim & "' />")
             Next
             sbGraph.Append("<graph  labelDisplay='auto' maxLabelWidthPercent='100' slantLabels='1' rotatevalues='1' placevaluesinside='0'  ")
             If Type = "M" Then
@@ -165,10 +165,10 @@ Public Class PharmacyStore_StoreHome
             sbGraph.Append(sbCatgry.ToString)
             sbGraph.Append("</categories>")
             sbGraph.Append("<dataset seriesname='Purchase' color='91C728' showvalues='1'>")
-            sbGraph.Append(sbData1.ToString)
+            sbGraph.Append(sbPurchase.ToString)
             sbGraph.Append("</dataset>")
             sbGraph.Append("<dataset seriesname='Issue' color='AFD8F8' showvalues='1'>")
-            sbGraph.Append(sbData2.ToString)
+            sbGraph.Append(sbIssue.ToString)
             sbGraph.Append(" </dataset>")
             sbGraph.Append(" </graph>")
         End If
